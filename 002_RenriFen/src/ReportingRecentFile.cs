@@ -1,0 +1,23 @@
+using System.Linq;
+using Sydadex.Common;
+using Sydadex.Sql;
+
+namespace RenriFen
+{
+    public class ReportingRecentFile : RecentFile, IReportingRecentFile
+    {
+        public ReportingRecentFile() : base()
+        {
+
+        }
+
+        /// <summary>
+        /// Rebuilds the printable report from the stored file location, so reopening a recent entry
+        /// yields a PrintableReport.
+        /// </summary>
+        protected override object ObjetoReciente()
+        {
+            return ((object)Location).Cast<FileLocation>().SydadexDeserialize<PrintableReport>();
+        }
+    }
+}
