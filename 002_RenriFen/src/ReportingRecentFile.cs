@@ -2,7 +2,7 @@ using System.Linq;
 using Sydadex.Common;
 using Sydadex.Sql;
 
-namespace RenriFen
+namespace RennoVel.Models
 {
     public class ReportingRecentFile : RecentFile, IReportingRecentFile
     {

@@ -3,7 +3,7 @@ using Sydadex.Sql;
 using System.Diagnostics.CodeAnalysis;
 using System.Runtime.CompilerServices;
 
-namespace RenriFen
+namespace RennoVel.Models
 {
     [SDL("REPORTING USER PROPERTIES")]
     [ObsoleteName("USER PROPERTIES")]
