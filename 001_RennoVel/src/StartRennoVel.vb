@@ -9,6 +9,7 @@ Module StartRennoVel
     ''' </summary>
     <STAThread>
     Public Sub Main(params() As String)
+        Common.Statics.PrintableReportService = New PrintableReportService()
         Sydadex.Wpf.Start.Main(Of Application)()
     End Sub
 End Module

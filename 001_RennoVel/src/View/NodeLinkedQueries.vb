@@ -25,7 +25,7 @@ Public Class NodeLinkedQueries
 #Region "Miembros de query enlazada"
     Public ReadOnly LinkedQueries As LinkedQueries
 
-    Friend ReadOnly NewQueryCommand As New Comando(Language.Literals.NewQuery, AddressOf NewQuery, Nothing)
+    Friend ReadOnly NewQueryCommand As New Comando(Sydadex.Common.Language.Literals.NewQuery, AddressOf NewQuery, Nothing)
 
     Friend Sub NewQuery()
         CType(Me, INodeContainer(Of LinkedQuery)).AddNewChild(LinkedQueries.NewQuery())

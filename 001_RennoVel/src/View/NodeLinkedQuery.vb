@@ -54,11 +54,11 @@ Public Class NodeLinkedQuery
     End Sub
 #End Region
 #Region "Miembro (Comandos, etc.)"
-    Public ReadOnly Property EditQueryCommand As New Comando(Language.Literals.Properties, AddressOf EditQuery, Nothing)
-    Public ReadOnly Property NewQueryCommand As New Comando(Language.Literals.NewQuery, AddressOf NewQuery, Nothing)
-    Public ReadOnly Property DisplayValuesCommand As New Comando(Language.Literals.ShowValues, AddressOf DisplayValues, Nothing)
-    Public ReadOnly Property NewCalculatedColumnCommand As New Comando(Language.Literals.NewCalculatedColumn, Sub() Wpf.Reports.MetodosColumnas.NuevaColumnaCalculada(Query.Columns), Nothing)
-    Public ReadOnly Property DeleteCommand As New Comando(Language.Literals.Delete, AddressOf Delete, Nothing) With {.Icono = Recursos.BitmapImage("/Resources/img/16x16/delete2.png")}
+    Public ReadOnly Property EditQueryCommand As New Comando(Sydadex.Common.Language.Literals.Properties, AddressOf EditQuery, Nothing)
+    Public ReadOnly Property NewQueryCommand As New Comando(Sydadex.Common.Language.Literals.NewQuery, AddressOf NewQuery, Nothing)
+    Public ReadOnly Property DisplayValuesCommand As New Comando(Sydadex.Common.Language.Literals.ShowValues, AddressOf DisplayValues, Nothing)
+    Public ReadOnly Property NewCalculatedColumnCommand As New Comando(Sydadex.Common.Language.Literals.NewCalculatedColumn, Sub() Wpf.Reports.MetodosColumnas.NuevaColumnaCalculada(Query.Columns), Nothing)
+    Public ReadOnly Property DeleteCommand As New Comando(Sydadex.Common.Language.Literals.Delete, AddressOf Delete, Nothing) With {.Icono = Recursos.BitmapImage("/Resources/img/16x16/delete2.png")}
 
     ''' <summary>
     ''' Nodo children are returned as they are. Any other unexpected type throws.

@@ -40,11 +40,11 @@ Public Class NodeLinkedQueryColumn
     ''' The two can-execute conditions are opposites, so only one of these commands is enabled at a
     ''' time.
     ''' </summary>
-    Private ReadOnly MakeKeyCommand As New Comando(Language.Literals.ConvertIntoKey,
+    Private ReadOnly MakeKeyCommand As New Comando(Sydadex.Common.Language.Literals.ConvertIntoKey,
                                                    Sub() ChangeIsKey(True),
                                                    Function() Not Column.IsKey)
 
-    Private ReadOnly RemoveKeyCommand As New Comando(Language.Literals.RemoveKey,
+    Private ReadOnly RemoveKeyCommand As New Comando(Sydadex.Common.Language.Literals.RemoveKey,
                                                      Sub() ChangeIsKey(False),
                                                      Function() Column.IsKey)
 End Class

@@ -52,6 +52,11 @@ Partial Public Class PanelAbrir
     OpenReportCommand.Execute(reciente)
   End Sub
 
+  Private Sub RecentList_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs)
+    Dim reciente = TryCast(DirectCast(sender, Controls.ListBox).SelectedItem, ReportingRecentFile)
+    If reciente IsNot Nothing Then OpenRecent(reciente)
+  End Sub
+
 End Class
 
 

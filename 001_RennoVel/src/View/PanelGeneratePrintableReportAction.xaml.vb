@@ -14,7 +14,7 @@ Public Class PanelGeneratePrintableReportAction
     Inherits PanelBase
 
     Public ReadOnly Property RecipientsToolTip As String =
-        String.Format(Language.Literals.YouCanDefineMultipleRecipientsBySeparatingThemWithParameter, ";".EntrecomillaSimple)
+        String.Format(Sydadex.Common.Language.Literals.YouCanDefineMultipleRecipientsBySeparatingThemWithParameter, ";".EntrecomillaSimple)
 
     <ModelProperty> Public Property SourceFile As FileInfo
     <ModelProperty> Public Property OutputDirectory As DirectoryInfo
@@ -66,7 +66,7 @@ Public Class PanelGeneratePrintableReportAction
     Private ReadOnly OriginalPrintableReport As PrintableReport
 
     Private Sub New(printableReport As PrintableReport)
-        MyBase.New(Language.Literals.GenerateJob)
+        MyBase.New(Sydadex.Common.Language.Literals.GenerateJob)
         InitializeComponent()
         Me.OriginalPrintableReport = printableReport
 
@@ -133,9 +133,9 @@ Public Class PanelGeneratePrintableReportAction
         If HasChanges Then
             Dim respuesta As QuestionResult
             If OpenedActionFile Is Nothing Then
-                respuesta = UserInteraction.PreguntaCancelable(Language.Literals.AskSaveChanges)
+                respuesta = UserInteraction.PreguntaCancelable(Sydadex.Common.Language.Literals.AskSaveChanges)
             Else
-                respuesta = UserInteraction.PreguntaCancelable(String.Format(Language.Literals.AskSaveChangesOfParameterBetweenQuotes, OpenedActionFile.FullName))
+                respuesta = UserInteraction.PreguntaCancelable(String.Format(Sydadex.Common.Language.Literals.AskSaveChangesOfParameterBetweenQuotes, OpenedActionFile.FullName))
             End If
             ' No discards the edits. Yes continues only if saving succeeds, so cancelling the Save
             ' As dialog keeps the current job open. Cancel returns False.
@@ -160,7 +160,7 @@ Public Class PanelGeneratePrintableReportAction
                     OpenedActionFile = fi
                     SetAction(obj)
                 Else
-                    UserInteraction.BoxWarning(String.Format(Language.Literals.TheActionIsNotOfTypeParameterBetweenQuotes, GetType(GeneratePrintableReportAction).Name))
+                    UserInteraction.BoxWarning(String.Format(Sydadex.Common.Language.Literals.TheActionIsNotOfTypeParameterBetweenQuotes, GetType(GeneratePrintableReportAction).Name))
                 End If
             End If
         End If

@@ -11,7 +11,7 @@ Public Class PanelLabelFormatSelection
     Public Property Format As IFormat
 
     Private Sub New()
-        MyBase.New(Language.Literals.FormatSelection)
+        MyBase.New(Sydadex.Common.Language.Literals.FormatSelection)
 
         InitializeComponent()
 

@@ -7,10 +7,6 @@ Imports Sydadex.Wpf.Paneles
 Imports Sydadex.Wpf.Reports
 
 Namespace View
-Public Enum PanelLinkedQueriesPropertiesViews
-    Design
-    Sql
-End Enum
 Partial Public Class PanelLinkedQueriesProperties
     Inherits PanelBase
     Implements IBusinessItemReceiver, IControlWithCatalogView

@@ -8,9 +8,6 @@ Imports Sydadex.Wpf.Reports
 Imports DevExpress.XtraReports.UI
 
 Namespace View
-Public Enum PanelReportPropertiesViews
-    General
-End Enum
 Partial Public Class PanelReportProperties
     Inherits PanelBase
 

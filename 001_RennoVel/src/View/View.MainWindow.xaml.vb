@@ -29,6 +29,21 @@ Partial Public Class MainWindow
     Dispatcher.BeginInvoke(Sub() InitializeRibbon(), Threading.DispatcherPriority.Loaded)
   End Sub
 
+  ''' <summary>
+  ''' A ribbon page is a view of the active document, so a page change is a view change. A document
+  ''' activated before its view model exists has nothing to load yet.
+  ''' </summary>
+  Private Sub InitializeRibbon()
+    Dim ribbon = ReportDesigner.Ribbon
+    AddHandler ribbon.SelectedPageChanged, AddressOf Ribbon_OnSelectedPageChanged
+    For Each page In ribbon.Pages
+      page.Header = DevExpressTranslation.TranslatePageHeader(page.Header)
+    Next
+    AddHandler ribbon.SelectedPageChanged, Sub()
+                                             If ViewModel.SelectedReportViewModel IsNot Nothing Then ViewModel.ExecuteOnViewChangedCommand.Execute(Nothing)
+                                           End Sub
+  End Sub
+
   Private Sub Ribbon_OnSelectedPageChanged(sender As Object, e As RibbonPropertyChangedEventArgs)
     Dim rb = DirectCast(sender, RibbonControl)
     Dim rp = TryCast(e.NewValue, RibbonPage)

@@ -67,17 +67,24 @@ Namespace Sydadex.Common
         Public Property Attachments As FileInfo()
 
         Public Overrides Sub Invoke(engine As EngineContext)
+            Dim settings = TryCast(Configuration.ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Net.Configuration.SmtpSection)
             Using message As New MailMessage()
-                If message.From Is Nothing Then message.From = New MailAddress(Environment.UserName & "@localhost")
+                If message.From Is Nothing Then message.From = New MailAddress(If(settings?.From, Environment.UserName & "@localhost"))
                 For Each address In ToAddresses.EmptyIfNull().SelectMany(Function(a) a.Split(";"c)).Where(Function(a) Not String.IsNullOrWhiteSpace(a))
                     message.To.Add(address.Trim())
                 Next
                 message.Subject = Subject
-                message.Body = Content
+                message.Body = If(Content, "")
                 For Each file In If(Attachments, {})
                     message.Attachments.Add(New Attachment(file.FullName))
                 Next
                 Using client As New SmtpClient()
+                    If settings?.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                        ' Taken from the .config here, as not every runtime does; a relative folder is the program's.
+                        client.DeliveryMethod = settings.DeliveryMethod
+                        client.PickupDirectoryLocation = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, settings.SpecifiedPickupDirectory.PickupDirectoryLocation)
+                        Directory.CreateDirectory(client.PickupDirectoryLocation)
+                    End If
                     client.Send(message)
                 End Using
             End Using

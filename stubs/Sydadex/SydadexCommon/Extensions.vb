@@ -187,10 +187,14 @@ Namespace Sydadex.Common
             Return New DirectoryInfo(Environment.GetFolderPath(folder))
         End Function
 
-        ''' <summary>Opens the file with the program the system has for it.</summary>
+        ''' <summary>Opens the file with the program the system has for it, where it has one.</summary>
         <Extension>
         Public Sub Start(file As FileInfo)
-            Process.Start(New ProcessStartInfo(file.FullName) With {.UseShellExecute = True})
+            Try
+                Process.Start(New ProcessStartInfo(file.FullName) With {.UseShellExecute = True})
+            Catch ex As ComponentModel.Win32Exception
+                Console.WriteLine($"{file.FullName}: {ex.Message}")
+            End Try
         End Sub
 
         <Extension>

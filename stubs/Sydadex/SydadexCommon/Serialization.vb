@@ -27,13 +27,21 @@ Namespace Sydadex.Common
             Dim key = declared.FullName & "|" & name
             SyncLock FoundTypes
                 If Not FoundTypes.ContainsKey(key) Then
-                    Dim found = SearchAssemblies().SelectMany(AddressOf LoadableTypes).
-                        FirstOrDefault(Function(t) declared.IsAssignableFrom(t) AndAlso Not t.IsAbstract AndAlso IsNamed(t, name))
+                    Dim found = SearchAssemblies().SelectMany(AddressOf LoadableTypes).FirstOrDefault(Function(t) IsWrittenAs(t, name, declared))
                     If found Is Nothing Then Throw New SydadexException($"Unknown type '{name}'")
                     FoundTypes(key) = found
                 End If
                 Return FoundTypes(key)
             End SyncLock
+        End Function
+
+        ''' <summary>False too for a type that can't be loaded, such as one built on a missing library.</summary>
+        Private Function IsWrittenAs(t As Type, name As String, declared As Type) As Boolean
+            Try
+                Return IsNamed(t, name) AndAlso Not t.IsAbstract AndAlso declared.IsAssignableFrom(t)
+            Catch ex As Exception
+                Return False
+            End Try
         End Function
 
         ''' <summary>The loaded assemblies and the ones they reference, which may hold written types.</summary>
