@@ -157,7 +157,28 @@ Namespace DevExpress.Xpf.Reports.UserDesigner
               doc.Diagram.SelectedItems.Add(item)
             Next
           End Sub
-        tab.Content = list
+        ' A label for a field of the report's data, put on the report's first plain band.
+        Dim fields As New ComboBox With {.MinWidth = 160, .ItemsSource = doc.Report.ReportTable()?.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToList()}
+        Dim add As New Button With {.Content = "Add label", .Margin = New Thickness(4, 0, 0, 0)}
+        AddHandler add.Click,
+          Sub()
+            If fields.SelectedItem Is Nothing Then Return
+            Dim band = doc.Report.Bands.FirstOrDefault(Function(b) Not TypeOf b Is XtraReportBase)
+            If band Is Nothing Then
+              band = New Band With {.Name = "Detail"}
+              doc.Report.Bands.Add(band)
+            End If
+            band.Labels.Add(New XRLabel With {.Name = "label" & (doc.Diagram.Items.Count + 1), .Field = $"{doc.Report.DataMember}.{fields.SelectedItem}"})
+            ShowView(doc, tab)
+          End Sub
+        Dim bar As New StackPanel With {.Orientation = Orientation.Horizontal, .Margin = New Thickness(4)}
+        bar.Children.Add(fields)
+        bar.Children.Add(add)
+        Dim view As New DockPanel
+        DockPanel.SetDock(bar, Dock.Top)
+        view.Children.Add(bar)
+        view.Children.Add(list)
+        tab.Content = view
       End If
     End Sub
 

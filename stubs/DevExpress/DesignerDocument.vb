@@ -1,5 +1,5 @@
 ' Stand-in for the DevExpress WPF report designer's document model (the real library can't be had here):
-' the document, its preview, its change service with undo steps, its report model and its diagram of
+' the document, its preview, its change service counting undo steps, its report model and its diagram of
 ' label items. No WPF: this part runs under Mono.
 Imports System.Linq.Expressions
 Imports System.Reflection
@@ -98,21 +98,17 @@ Namespace DevExpress.Xpf.Reports.UserDesigner
       Dim body = exp.Body
       If TypeOf body Is UnaryExpression Then body = DirectCast(body, UnaryExpression).Operand
       Dim prop = DirectCast(DirectCast(body, MemberExpression).Member, PropertyInfo)
-      Dim old = prop.GetValue(component)
       prop.SetValue(component, If(value Is Nothing, Nothing, CTypeDynamic(value, prop.PropertyType)))
-      Diagram.UndoManager.Record(Sub() prop.SetValue(component, old))
+      Diagram.UndoManager.Record()
     End Sub
 
     Private Sub AddItem(component As IComponent) Implements IXRChangeService.AddItem
       Report.ComponentStorage.Add(component)
-      Diagram.UndoManager.Record(Sub() Report.ComponentStorage.Remove(component))
+      Diagram.UndoManager.Record()
     End Sub
 
     Private Sub RemoveItem(component As IComponent) Implements IXRChangeService.RemoveItem
-      Dim i = Report.ComponentStorage.IndexOf(component)
-      If i < 0 Then Return
-      Report.ComponentStorage.RemoveAt(i)
-      Diagram.UndoManager.Record(Sub() Report.ComponentStorage.Insert(i, component))
+      If Report.ComponentStorage.Remove(component) Then Diagram.UndoManager.Record()
     End Sub
   End Class
 
@@ -180,25 +176,22 @@ Namespace DevExpress.Xpf.Reports.UserDesigner
     End Function
   End Class
 
+  ''' <summary>Counts the changes since it was cleared.</summary>
   Public Class UndoManager
-    Private ReadOnly _steps As New Stack(Of Action)
+    Private _steps As Integer
 
-    Friend Sub Record(undoStep As Action)
-      _steps.Push(undoStep)
+    Friend Sub Record()
+      _steps += 1
     End Sub
 
     Public ReadOnly Property CanUndo As Boolean
       Get
-        Return _steps.Count > 0
+        Return _steps > 0
       End Get
     End Property
 
-    Public Sub Undo()
-      If CanUndo Then _steps.Pop()()
-    End Sub
-
     Public Sub Clear()
-      _steps.Clear()
+      _steps = 0
     End Sub
   End Class
 

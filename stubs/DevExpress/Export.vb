@@ -35,7 +35,7 @@ Namespace DevExpress.XtraReports.UI
   Partial Public Class XtraReport
 
     ''' <summary>The DataMember table (else the first) of the DataSet that DataSource is or holds; Nothing without data.</summary>
-    Private Function ReportTable() As DataTable
+    Friend Function ReportTable() As DataTable
       Dim ds = TryCast(If(TryCast(DataSource, ObjectDataSource)?.DataSource, DataSource), DataSet)
       If ds Is Nothing OrElse ds.Tables.Count = 0 Then Return Nothing
       Return If(String.IsNullOrEmpty(DataMember), ds.Tables(0), ds.Tables(DataMember))
