@@ -3,21 +3,21 @@
 
 Namespace DevExpress.DataAccess
 
-  Public MustInherit Class DataComponentBase
-    Inherits Component
+Public MustInherit Class DataComponentBase
+  Inherits Component
 
-    Public Property Name As String
-  End Class
+  Public Property Name As String
+End Class
 
 End Namespace
 
 Namespace DevExpress.DataAccess.ObjectBinding
 
-  ''' <summary>A data source over an object; reports read a DataSet from it.</summary>
-  Public Class ObjectDataSource
-    Inherits DataComponentBase
+''' <summary>A data source over an object; reports read a DataSet from it.</summary>
+Public Class ObjectDataSource
+  Inherits DataComponentBase
 
-    Public Property DataSource As Object
-  End Class
+  Public Property DataSource As Object
+End Class
 
 End Namespace

@@ -3,8 +3,8 @@
 
 Namespace DevExpress.Xpf.LayoutControl
 
-  Public Class GroupBox
-    Inherits System.Windows.Controls.GroupBox
-  End Class
+Public Class GroupBox
+  Inherits System.Windows.Controls.GroupBox
+End Class
 
 End Namespace

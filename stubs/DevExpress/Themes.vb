@@ -3,19 +3,19 @@
 
 Namespace DevExpress.Xpf.Core
 
-  Public Class ThemePalette
-    Friend Sub New(name As String)
-      Me.Name = name
-    End Sub
+Public Class ThemePalette
+  Friend Sub New(name As String)
+    Me.Name = name
+  End Sub
 
-    Public ReadOnly Property Name As String
-  End Class
+  Public ReadOnly Property Name As String
+End Class
 
-  Public NotInheritable Class PredefinedThemePalettes
-    Private Sub New()
-    End Sub
+Public NotInheritable Class PredefinedThemePalettes
+  Private Sub New()
+  End Sub
 
-    Public Shared ReadOnly Property SpruceLeaves As New ThemePalette("SpruceLeaves")
-  End Class
+  Public Shared ReadOnly Property SpruceLeaves As New ThemePalette("SpruceLeaves")
+End Class
 
 End Namespace

@@ -66,6 +66,16 @@ Public Class ReportDataTests
             Assert.True(vm.IsDataLoaded)
             Assert.Equal("Ana", vm.DataSet.Tables("Customers").Rows.Cast(Of DataRow).Single()("Customers_Name"))
             Assert.Same(vm.DxReport.DataSource, vm.PreviewReport.DataSource)
+            ' A value is a parameter of the query, never SQL; @Name takes the report parameter's value.
+            vm.PrintableReport.Parameters.Add(New Parameter With {.Name = "Country", .Value = "UK"})
+            Dim filter = Sub(value As String)
+                             vm.MultiPredicate.Predicados.Remove(vm.MultiPredicate.Predicados.Single())
+                             vm.MultiPredicate.Predicados.Add(New PredicateBase With {.Column = "Customers.Country", .Value = value})
+                         End Sub
+            filter("ES' OR '1'='1")
+            Assert.Empty(vm.DataSet.Tables("Customers").Rows)
+            filter("@Country")
+            Assert.Equal("Bob", vm.DataSet.Tables("Customers").Rows.Cast(Of DataRow).Single()("Customers_Name"))
         End Using
     End Sub
 
