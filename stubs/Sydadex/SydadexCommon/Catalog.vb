@@ -26,7 +26,6 @@ End Interface
 
 Public Interface ICommonCatalog
   ReadOnly Property Guid As Guid
-  ReadOnly Property Name As String
   ReadOnly Property BusinessItems As IEnumerable(Of ICommonBusinessItem)
   Function ExecuteQuery(sydadexSql As String) As DataTable
   Function GetEmptyTable(sydadexSql As String) As DataTable
@@ -78,12 +77,6 @@ Public Class SqliteCatalog
       Using md5 = Cryptography.MD5.Create()
         Return New Guid(md5.ComputeHash(Encoding.UTF8.GetBytes(_File.ToLowerInvariant())))
       End Using
-    End Get
-  End Property
-
-  Public ReadOnly Property Name As String Implements ICommonCatalog.Name
-    Get
-      Return Path.GetFileNameWithoutExtension(_File)
     End Get
   End Property
 
