@@ -67,12 +67,6 @@ Public Delegate Sub ItemClickEventHandler(sender As Object, e As ItemClickEventA
 
 Public Class ItemClickEventArgs
   Inherits EventArgs
-
-  Public Sub New(item As BarButtonItem)
-    Me.Item = item
-  End Sub
-
-  Public ReadOnly Property Item As BarButtonItem
 End Class
 
 ''' <summary>A ribbon button: a click runs its Command and raises ItemClick.</summary>
@@ -88,7 +82,7 @@ Public Class BarButtonItem
 
   Protected Overrides Sub OnClick()
     MyBase.OnClick()
-    RaiseEvent ItemClick(Me, New ItemClickEventArgs(Me))
+    RaiseEvent ItemClick(Me, New ItemClickEventArgs())
   End Sub
 End Class
 
