@@ -104,7 +104,8 @@ Public Class ReportDesigner
     ShowView(doc, tab)
     Documents.Add(doc)
     _tabs.Items.Add(tab)
-    ActiveDocument = doc
+    ' A designer activates a document once its view is shown: after the caller has returned.
+    Dispatcher.InvokeAsync(Sub() ActiveDocument = doc)
     Return doc
   End Function
 

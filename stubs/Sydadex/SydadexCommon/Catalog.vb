@@ -71,14 +71,18 @@ Public Class SqliteCatalog
     If Not IO.File.Exists(_File) Then Throw New SydadexException($"The catalog '{_File}' does not exist")
   End Sub
 
-  ''' <summary>Taken from the file's full path, so one file is one catalog.</summary>
   Public ReadOnly Property Guid As Guid Implements ICommonCatalog.Guid
     Get
-      Using md5 = Cryptography.MD5.Create()
-        Return New Guid(md5.ComputeHash(Encoding.UTF8.GetBytes(_File.ToLowerInvariant())))
-      End Using
+      Return GuidOf(_File)
     End Get
   End Property
+
+  ''' <summary>Taken from the file's full path, so one file is one catalog.</summary>
+  Public Shared Function GuidOf(file As String) As Guid
+    Using md5 = Cryptography.MD5.Create()
+      Return New Guid(md5.ComputeHash(Encoding.UTF8.GetBytes(Path.GetFullPath(file).ToLowerInvariant())))
+    End Using
+  End Function
 
   Public Function GetCatalogPreferredLanguage() As Languages Implements ICommonCatalog.GetCatalogPreferredLanguage
     Return _Language

@@ -19,7 +19,7 @@ End Interface
 Public MustInherit Class QueryContainer
   Implements IContainer(Of ILinkedQuery)
 
-  Public Property Items As New List(Of LinkedQuery)
+  Public Property Items As New LinkedQueryList(Me)
 
   Private Sub AddItem(item As ILinkedQuery) Implements IContainer(Of ILinkedQuery).AddItem
     Items.Add(item)
@@ -36,6 +36,22 @@ Public MustInherit Class QueryContainer
   End Sub
 End Class
 
+''' <summary>The queries of a container; each one added is linked to it.</summary>
+Public Class LinkedQueryList
+  Inherits Collection(Of LinkedQuery)
+
+  Private ReadOnly _Container As QueryContainer
+
+  Friend Sub New(container As QueryContainer)
+    _Container = container
+  End Sub
+
+  Protected Overrides Sub InsertItem(index As Integer, item As LinkedQuery)
+    item.Container = _Container
+    MyBase.InsertItem(index, item)
+  End Sub
+End Class
+
 <SDL("LINKED QUERIES")>
 Public Class LinkedQueries
   Inherits QueryContainer
@@ -45,26 +61,16 @@ Public Class LinkedQueries
   ''' <summary>The report whose parameters the predicates may name.</summary>
   <NoSerialize> Public Property ParameterDependent As PrintableReport
 
-  ''' <summary>Every query, each parent before its children; links each to its parent and catalog.</summary>
+  ''' <summary>Every query, each parent before its children.</summary>
   Public ReadOnly Property AllDescendants As IEnumerable(Of LinkedQuery)
     Get
-      Dim all As New List(Of LinkedQuery)
-      Dim visit As Action(Of LinkedQuery, LinkedQuery) =
-        Sub(query, parent)
-          query.Parent = parent
-          query.Owner = Me
-          If Catalog IsNot Nothing Then query.Catalog = Catalog
-          all.Add(query)
-          For Each child In query.Items
-            visit(child, query)
-          Next
-        End Sub
-      For Each query In Items
-        visit(query, Nothing)
-      Next
-      Return all
+      Return Items.SelectMany(AddressOf WithDescendants).ToList()
     End Get
   End Property
+
+  Private Shared Function WithDescendants(query As LinkedQuery) As IEnumerable(Of LinkedQuery)
+    Return {query}.Concat(query.Items.SelectMany(AddressOf WithDescendants))
+  End Function
 
   ''' <summary>A query with a name no other query has; it is not added.</summary>
   Public Function NewQuery() As LinkedQuery
@@ -73,7 +79,7 @@ Public Class LinkedQueries
     While names.Contains("Query" & n)
       n += 1
     End While
-    Return New LinkedQuery(Catalog) With {.Name = "Query" & n, .Owner = Me}
+    Return New LinkedQuery(Catalog) With {.Name = "Query" & n}
   End Function
 End Class
 
@@ -86,14 +92,36 @@ Public Class LinkedQuery
   End Sub
 
   Public Sub New(cat As ICommonCatalog)
-    Catalog = cat
+    _Catalog = cat
   End Sub
 
   Public Property Name As String Implements ILinkedQuery.Name
   Public Property Columns As New QueryColumns
-  <NoSerialize> Public Property Parent As LinkedQuery
+  ''' <summary>The query or the query set whose item it is.</summary>
+  Friend Property Container As QueryContainer
+  Private _Catalog As ICommonCatalog
+
+  Public ReadOnly Property Parent As LinkedQuery
+    Get
+      Return TryCast(Container, LinkedQuery)
+    End Get
+  End Property
+
+  Public ReadOnly Property Owner As LinkedQueries
+    Get
+      Return If(TryCast(Container, LinkedQueries), Parent?.Owner)
+    End Get
+  End Property
+
+  ''' <summary>Its query set's catalog, or the one it was made with.</summary>
   <NoSerialize> Public Property Catalog As ICommonCatalog
-  <NoSerialize> Public Property Owner As LinkedQueries
+    Get
+      Return If(Owner?.Catalog, _Catalog)
+    End Get
+    Set(value As ICommonCatalog)
+      _Catalog = value
+    End Set
+  End Property
 
   Public ReadOnly Property ParentKeys As IEnumerable(Of QueryColumn)
     Get
@@ -107,7 +135,7 @@ Public Class LinkedQuery
   ''' </summary>
   Public Function SydadexSql() As String
     Dim columns = Me.Columns.Concat(ParentKeys.Where(Function(k) Not Me.Columns.Any(Function(c) c.AliasInterno = k.AliasInterno)))
-    Dim sql = "SELECT " & String.Join(", ", columns.Select(Function(c) $"{c.SydadexExpression} AS {c.AliasInterno}"))
+    Dim sql = "SELECT " & String.Join(", ", columns.Select(Function(c) $"{c.SydadexExpression} AS ""{c.AliasInterno.Replace("""", """""")}"""))
     Dim tables = SqliteCatalog.ItemReferences(sql).Select(Function(r) r.Split("."c)(0)).ToList()
     Dim conditions = If(Owner?.Predicates, New List(Of PredicateBase)).
       Where(Function(p) tables.Contains(p.Column.Split("."c)(0), StringComparer.OrdinalIgnoreCase)).

@@ -57,7 +57,9 @@ Public Class PrintableReport
     Return report
   End Function
 
+  ''' <summary>The catalog at location: cat when it is that one, else the one opened there.</summary>
   Public Sub SetCatalog(cat As ICommonCatalog, location As FileLocation)
+    If cat IsNot Nothing AndAlso Not location.IsNullOrEmpty AndAlso cat.Guid <> SqliteCatalog.GuidOf(location.Localizator) Then cat = New SqliteCatalog(location)
     _Catalog = cat
     CatalogLocation = location
     If LinkedQueries IsNot Nothing Then
@@ -84,8 +86,9 @@ Public Class PrintableReport
     Return Parameters.Where(Function(p) names.Contains(p.Name, StringComparer.OrdinalIgnoreCase)).ToList()
   End Function
 
+  ''' <summary>Asks the value of each parameter that has none.</summary>
   Public Sub RequestParameters(parameters As IEnumerable(Of Parameter), cat As ICommonCatalog)
-    For Each p In parameters
+    For Each p In parameters.Where(Function(x) String.IsNullOrEmpty(x.Value))
       p.Value = UserInteraction.AskValue(p.Name, p.Value)
     Next
   End Sub
@@ -136,11 +139,12 @@ Public Class ReportExportOptions
   Public Property Subject As String
   Public Property DocumentName As String
   Public Property ExportDirectory As DirectoryInfo
-  Public Property ExportInTempFolder As Boolean
+  Public Property ExportInTempFolder As Boolean = True
 
+  ''' <summary>True when all is as in new options.</summary>
   Public ReadOnly Property IsEmpty As Boolean
     Get
-      Return {Title, Author, KeyWords, Subject, DocumentName}.All(AddressOf String.IsNullOrEmpty) AndAlso ExportDirectory Is Nothing AndAlso Not ExportInTempFolder
+      Return {Title, Author, KeyWords, Subject, DocumentName}.All(AddressOf String.IsNullOrEmpty) AndAlso ExportDirectory Is Nothing AndAlso ExportInTempFolder
     End Get
   End Property
 End Class

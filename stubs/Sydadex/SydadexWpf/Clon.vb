@@ -27,8 +27,15 @@ Public Class Clon
     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(""))
   End Sub
 
+  ' What a command of the target changes is shown once it has run.
   Public Overrides Function TryGetMember(binder As GetMemberBinder, ByRef result As Object) As Boolean
-    Return Leer(binder.Name, result)
+    If Not Leer(binder.Name, result) Then Return False
+    Dim cmd = TryCast(result, Comando)
+    If cmd IsNot Nothing Then
+      RemoveHandler cmd.Ejecutado, AddressOf NotificarTodo
+      AddHandler cmd.Ejecutado, AddressOf NotificarTodo
+    End If
+    Return True
   End Function
 
   Public Overrides Function TrySetMember(binder As SetMemberBinder, value As Object) As Boolean

@@ -37,8 +37,11 @@ Public Class Comando
     Return _Puede Is Nothing OrElse _Puede()
   End Function
 
+  Friend Event Ejecutado As Action
+
   Public Sub Execute(parameter As Object) Implements ICommand.Execute
     _Accion(parameter)
+    RaiseEvent Ejecutado()
   End Sub
 
   Public Custom Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged

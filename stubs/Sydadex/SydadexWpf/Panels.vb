@@ -42,7 +42,13 @@ Public NotInheritable Class VentanaBase
     If Not panel.IsHeightSizable Then AddHandler w.ContentRendered, Sub() w.MaxHeight = w.ActualHeight
     Dim ok As New Button With {.Content = If(panel.AcceptIconVisible, ChrW(&H2714) & " OK", "OK"), .IsDefault = True, .IsEnabled = panel.MostrarBtnAceptar}
     Dim cancel As New Button With {.Content = "Cancel", .IsCancel = True, .IsEnabled = panel.MostrarBtnCancelar}
-    AddHandler ok.Click, Sub() If panel.GuardarCambios() Then w.DialogResult = True
+    AddHandler ok.Click, Sub()
+      Try
+        If panel.GuardarCambios() Then w.DialogResult = True
+      Catch ex As SydadexException ' such as a catalog that can't be opened: the panel stays
+        UserInteraction.BoxWarning(ex.Message)
+      End Try
+    End Sub
     Dim botones As New StackPanel With {.Orientation = Orientation.Horizontal, .HorizontalAlignment = HorizontalAlignment.Right}
     For Each b In {ok, cancel}
       b.MinWidth = 80
