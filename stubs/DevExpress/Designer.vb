@@ -113,8 +113,6 @@ Public Class ReportDesigner
     Dim e As New ReportDesignerDocumentClosingEventArgs(doc)
     OnDocumentClosing(e)
     If e.Cancel Then Return
-    If e.ShowConfirmationMessageIfDocumentContainsUnsavedChanges AndAlso doc.Diagram.UndoManager.CanUndo AndAlso
-      MessageBox.Show("The report has unsaved changes. Close it anyway?", doc.Title, MessageBoxButton.YesNo, MessageBoxImage.Question) <> MessageBoxResult.Yes Then Return
     Documents.Remove(doc)
     _tabs.Items.Remove(tab)
     ActiveDocument = TryCast(TryCast(_tabs.SelectedItem, TabItem)?.Tag, ReportDesignerDocument)

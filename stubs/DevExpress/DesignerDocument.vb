@@ -1,5 +1,5 @@
 ' Stand-in for the DevExpress WPF report designer's document model (the real library can't be had here):
-' the document, its preview, its change service counting undo steps, its report model and its diagram of
+' the document, its preview, its change service, its report model and its diagram of
 ' label items. No WPF: this part runs under Mono.
 Imports System.Linq.Expressions
 Imports System.Reflection
@@ -15,7 +15,7 @@ Public Enum ReportDesignerDocumentViewKind
   Preview
 End Enum
 
-''' <summary>Changes to a report inside MakeChanges; each records an undo step.</summary>
+''' <summary>Changes to a report inside MakeChanges.</summary>
 Public Interface IXRChangeService
   Sub SetProperty(Of T)(component As T, exp As Expression(Of Func(Of T, Object)), value As Object)
   Sub AddItem(component As IComponent)
@@ -99,16 +99,14 @@ Public Class ReportDesignerDocument
     If TypeOf body Is UnaryExpression Then body = DirectCast(body, UnaryExpression).Operand
     Dim prop = DirectCast(DirectCast(body, MemberExpression).Member, PropertyInfo)
     prop.SetValue(component, If(value Is Nothing, Nothing, CTypeDynamic(value, prop.PropertyType)))
-    Diagram.UndoManager.Record()
   End Sub
 
   Private Sub AddItem(component As IComponent) Implements IXRChangeService.AddItem
     Report.ComponentStorage.Add(component)
-    Diagram.UndoManager.Record()
   End Sub
 
   Private Sub RemoveItem(component As IComponent) Implements IXRChangeService.RemoveItem
-    If Report.ComponentStorage.Remove(component) Then Diagram.UndoManager.Record()
+    Report.ComponentStorage.Remove(component)
   End Sub
 End Class
 
@@ -176,22 +174,9 @@ Public Class ReportDiagram
   End Function
 End Class
 
-''' <summary>Counts the changes since it was cleared.</summary>
+''' <summary>The undo steps; this designer records none.</summary>
 Public Class UndoManager
-  Private _steps As Integer
-
-  Friend Sub Record()
-    _steps += 1
-  End Sub
-
-  Public ReadOnly Property CanUndo As Boolean
-    Get
-      Return _steps > 0
-    End Get
-  End Property
-
   Public Sub Clear()
-    _steps = 0
   End Sub
 End Class
 
@@ -208,8 +193,7 @@ Public Class ReportDesignerDocumentClosingEventArgs
   Public Sub New(document As ReportDesignerDocument)
     MyBase.New(document)
   End Sub
-  ''' <summary>If True, closing a document with undoable changes asks the user first.</summary>
-  Public Property ShowConfirmationMessageIfDocumentContainsUnsavedChanges As Boolean = True
+  Public Property ShowConfirmationMessageIfDocumentContainsUnsavedChanges As Boolean
   Public Property Cancel As Boolean
 End Class
 

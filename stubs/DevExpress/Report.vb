@@ -112,7 +112,7 @@ Partial Public Class XtraReport
     root.Add(Attr("DisplayName", DisplayName), Attr("Landscape", Landscape), Attr("PaperKind", PaperKind), Attr("Margins", Margins), Attr("ReportUnit", _unit),
       New XElement("CalculatedFields", CalculatedFields.Select(Function(f) New XElement("CalculatedField",
         Attr("Name", f.Name), Attr("DataMember", f.DataMember), Attr("Expression", f.Expression)))),
-      New XElement("ComponentStorage", ComponentStorage.Select(Function(c) New XElement(c.GetType().Name, Attr("Name", TryCast(c, DataComponentBase)?.Name)))))
+      New XElement("ComponentStorage"))
     Call New XDocument(root).Save(stream)
   End Sub
 

@@ -10,12 +10,10 @@ Public Delegate Sub RibbonPropertyChangedEventHandler(sender As Object, e As Rib
 Public Class RibbonPropertyChangedEventArgs
   Inherits EventArgs
 
-  Public Sub New(oldValue As Object, newValue As Object)
-    Me.OldValue = oldValue
+  Public Sub New(newValue As Object)
     Me.NewValue = newValue
   End Sub
 
-  Public ReadOnly Property OldValue As Object
   Public ReadOnly Property NewValue As Object
 End Class
 
@@ -33,8 +31,7 @@ Public Class RibbonControl
 
   Protected Overrides Sub OnSelectionChanged(e As SelectionChangedEventArgs)
     MyBase.OnSelectionChanged(e)
-    RaiseEvent SelectedPageChanged(Me, New RibbonPropertyChangedEventArgs(
-      e.RemovedItems.OfType(Of RibbonPage).FirstOrDefault(), e.AddedItems.OfType(Of RibbonPage).FirstOrDefault()))
+    RaiseEvent SelectedPageChanged(Me, New RibbonPropertyChangedEventArgs(e.AddedItems.OfType(Of RibbonPage).FirstOrDefault()))
   End Sub
 End Class
 

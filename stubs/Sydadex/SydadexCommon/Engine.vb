@@ -41,20 +41,15 @@ Public Class TaskAction
   Inherits EngineAction
 
   Private ReadOnly _Task As Action(Of EngineContext)
-  Private ReadOnly _Name As String
 
+  ' The name is the task's caption in a job engine that lists its steps; none does here.
   Public Sub New(task As Action(Of EngineContext), name As String)
     _Task = task
-    _Name = name
   End Sub
 
   Public Overrides Sub Invoke(engine As EngineContext)
     _Task(engine)
   End Sub
-
-  Public Overrides Function ToString() As String
-    Return _Name
-  End Function
 End Class
 
 <SDL("SEND MAIL")>

@@ -79,8 +79,7 @@ Public Module Serialization
   End Function
 
   Private Function IsText(t As Type) As Boolean
-    Return t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(String) OrElse t Is GetType(Decimal) OrElse
-      t Is GetType(Date) OrElse t Is GetType(Guid) OrElse GetType(FileSystemInfo).IsAssignableFrom(t)
+    Return t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(String) OrElse t Is GetType(Guid) OrElse GetType(FileSystemInfo).IsAssignableFrom(t)
   End Function
 
   Private Function ToText(value As Object) As String
@@ -122,28 +121,23 @@ Public Module Serialization
   End Function
 
   Private Function ItemType(t As Type) As Type
-    If t.IsArray Then Return t.GetElementType()
     Dim enumerable = If(t.IsGenericType AndAlso t.GetGenericTypeDefinition() Is GetType(IEnumerable(Of)), t,
       t.GetInterfaces().FirstOrDefault(Function(i) i.IsGenericType AndAlso i.GetGenericTypeDefinition() Is GetType(IEnumerable(Of))))
     Return If(enumerable?.GetGenericArguments()(0), GetType(Object))
   End Function
 
-  Private Function ReadValue(e As XElement, declared As Type, existing As Object) As Object
-    Dim t = If(Nullable.GetUnderlyingType(declared), declared)
+  Private Function ReadValue(e As XElement, t As Type, existing As Object) As Object
     If IsText(t) Then Return FromText(e.Value, t)
     If t Is GetType(XDocument) Then Return New XDocument(e.Elements().First())
     If GetType(IEnumerable).IsAssignableFrom(t) Then
       Dim itemT = ItemType(t)
-      Dim list As IList = If(t.IsInterface OrElse t.IsArray, Activator.CreateInstance(GetType(List(Of)).MakeGenericType(itemT)),
+      Dim list As IList = If(t.IsInterface, Activator.CreateInstance(GetType(List(Of)).MakeGenericType(itemT)),
                  If(TryCast(existing, IList), Activator.CreateInstance(t)))
       list.Clear()
       For Each item In e.Elements()
         list.Add(ReadObject(item, itemT))
       Next
-      If Not t.IsArray Then Return list
-      Dim arr = Array.CreateInstance(itemT, list.Count)
-      list.CopyTo(arr, 0)
-      Return arr
+      Return list
     End If
     Return ReadObject(e.Elements().First(), t)
   End Function

@@ -71,17 +71,15 @@ Public Class Clon
 End Class
 
 ' The panel's properties marked ModelProperty read and write the model's property of that name,
-' the others the panel's. With autoSave an edit goes to the model at once, else on SaveModel.
+' the others the panel's. An edit goes to the model at once.
 Public Class ViewModelClon
   Inherits Clon
 
-  Private ReadOnly _Modelo As Object, _AutoSave As Boolean
-  Private ReadOnly _Cambios As New Dictionary(Of String, Object)
+  Private ReadOnly _Modelo As Object
 
-  Public Sub New(panel As Object, model As Object, autoSave As Boolean)
+  Public Sub New(panel As Object, model As Object)
     MyBase.New(panel)
     _Modelo = model
-    _AutoSave = autoSave
   End Sub
 
   Private Function DelModelo(name As String) As Boolean
@@ -90,22 +88,17 @@ Public Class ViewModelClon
 
   Protected Overrides Function Leer(name As String, ByRef result As Object) As Boolean
     If Not DelModelo(name) Then Return MyBase.Leer(name, result)
-    If Not _Cambios.TryGetValue(name, result) Then result = Propiedad(_Modelo, name)?.GetValue(_Modelo)
+    result = Propiedad(_Modelo, name)?.GetValue(_Modelo)
     Return True
   End Function
 
   Protected Overrides Function Escribir(name As String, value As Object) As Boolean
     If Not DelModelo(name) Then Return MyBase.Escribir(name, value)
-    If _AutoSave Then Return EscribirEn(_Modelo, name, value)
-    _Cambios(name) = value
-    Return True
+    Return EscribirEn(_Modelo, name, value)
   End Function
 
+  ' The model has every edit already.
   Public Sub SaveModel()
-    For Each c In _Cambios
-      EscribirEn(_Modelo, c.Key, c.Value)
-    Next
-    _Cambios.Clear()
   End Sub
 
   Public Sub NotifySomePropertiesMightHaveChanged()

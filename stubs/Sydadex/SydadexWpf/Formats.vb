@@ -2,16 +2,11 @@
 ' ControlSeleccionFormato, which lists them by group and sets Formato to the one chosen.
 Namespace Sydadex.Wpf
 Public Interface IFormat
-  ' The .NET format string ("" for none).
+  ' The .NET format string.
   Function DisplayFormat() As String
 End Interface
 
 Public Enum BasicFormatTypes
-  General
-  Number
-  Currency
-  Percent
-  [Date]
   PrimaryKey
 End Enum
 
@@ -22,7 +17,7 @@ Public Class BasicFormat
 
   Public Function DisplayFormat() As String Implements IFormat.DisplayFormat
     ' A key shows its digits only, without separators.
-    Return {"", "N2", "C2", "P0", "d", "0"}(FormatType)
+    Return "0"
   End Function
 
   Public Overrides Function ToString() As String
@@ -30,20 +25,11 @@ Public Class BasicFormat
   End Function
 End Class
 
+' The groups of image and duration formats; their formats are not listed here.
 Public Class ImageFormat
-  Implements IFormat
-
-  Public Function DisplayFormat() As String Implements IFormat.DisplayFormat
-    Return ""
-  End Function
 End Class
 
 Public Class DurationFormat
-  Implements IFormat
-
-  Public Function DisplayFormat() As String Implements IFormat.DisplayFormat
-    Return "hh\:mm\:ss"
-  End Function
 End Class
 
 Public Module FormatExtensions
@@ -64,7 +50,7 @@ Public Class FormatItem
   Public ReadOnly Property Format As IFormat
 
   Public Overrides Function ToString() As String
-    Return If(TryCast(Format, BasicFormat)?.ToString(), Format?.GetType().Name)
+    Return Format?.ToString()
   End Function
 End Class
 
@@ -79,8 +65,8 @@ Public Class FormatSelectorViewModel
   Public ReadOnly Property Groups As New List(Of FormatGroupViewModel) From {
     New FormatGroupViewModel With {.FormatType = GetType(BasicFormat), .Formatos = [Enum].GetValues(GetType(BasicFormatTypes)).Cast(Of BasicFormatTypes).
       Select(Function(t) New FormatItem(New BasicFormat With {.FormatType = t})).ToList()},
-    New FormatGroupViewModel With {.FormatType = GetType(ImageFormat), .Formatos = {New FormatItem(New ImageFormat)}},
-    New FormatGroupViewModel With {.FormatType = GetType(DurationFormat), .Formatos = {New FormatItem(New DurationFormat)}}}
+    New FormatGroupViewModel With {.FormatType = GetType(ImageFormat)},
+    New FormatGroupViewModel With {.FormatType = GetType(DurationFormat)}}
 
   Public Function GetGroupViewModel(type As Type) As FormatGroupViewModel
     Return Groups.FirstOrDefault(Function(g) g.FormatType Is type)

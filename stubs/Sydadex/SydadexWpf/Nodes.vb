@@ -18,13 +18,8 @@ Public Class Nodo
   ' The caption; Nothing leaves the header.
   Protected Overridable ReadOnly Property Texto As String
 
-  Private _Comandos As IEnumerable(Of Comando)
-  Public Property Comandos As IEnumerable(Of Comando)
-    Get
-      Return _Comandos
-    End Get
+  Public WriteOnly Property Comandos As IEnumerable(Of Comando)
     Set(value As IEnumerable(Of Comando))
-      _Comandos = value
       PopupItems = value.EmptyIfNull().Select(Function(c) CrearBarItem(c, False))
     End Set
   End Property

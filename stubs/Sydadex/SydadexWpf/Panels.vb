@@ -4,9 +4,6 @@ Namespace Sydadex.Wpf.Paneles
 Public Class PanelBase
   Inherits UserControl
 
-  Public Sub New()
-  End Sub
-
   Public Sub New(title As String)
     Me.Title = title
   End Sub
@@ -25,8 +22,9 @@ Public Class PanelBase
     Return True
   End Function
 
+  ' Edits go to the model at once: autoSave is always on here.
   Public Sub EstablecerViewModel(model As Object, autoSave As Boolean)
-    _ViewModelClon = New ViewModelClon(Me, model, autoSave)
+    _ViewModelClon = New ViewModelClon(Me, model)
     DataContext = _ViewModelClon
   End Sub
 End Class
@@ -150,7 +148,7 @@ Public Class WaitWindowOptions
 End Class
 
 Public NotInheritable Class VentanaEspera
-  ' Runs the action while a small window says to wait; its exception is thrown again when ThrowExecutionExceptions, else shown.
+  ' Runs the action while a small window says to wait; its exception is thrown again (ThrowExecutionExceptions is always on here).
   Public Shared Sub MostrarDialogo(options As WaitWindowOptions)
     Dim w As New Window With {.Title = options.Header, .SizeToContent = SizeToContent.WidthAndHeight, .WindowStyle = WindowStyle.ToolWindow,
       .WindowStartupLocation = WindowStartupLocation.CenterScreen, .Content = New TextBlock With {.Text = "Please wait...", .Margin = New Thickness(40, 20, 40, 20)}}
@@ -158,8 +156,6 @@ Public NotInheritable Class VentanaEspera
     w.Dispatcher.Invoke(Sub() w.Activate(), Threading.DispatcherPriority.Background) ' lets it paint first
     Try
       options.Action?.Invoke()
-    Catch ex As Exception When Not options.ThrowExecutionExceptions
-      UserInteraction.BoxWarning(ex.Message)
     Finally
       w.Close()
     End Try
