@@ -54,10 +54,9 @@ Public Class GeneratePrintableReportAction
 
     Private Sub GenerateReport(engine As EngineContext)
         Dim printable = PrintableReport.Open(SourceFile.ToFileLocation())
-        Dim dxReport As XtraReport = printable.CreateXtraReport(True, True)
         ' The whole export goes to memory first, so a failed or unsupported export throws
         ' before any file is written.
-        Using ms As New MemoryStream()
+        Using dxReport As XtraReport = printable.CreateXtraReport(True, True), ms As New MemoryStream()
             Select Case Extension
                 Case FileExtensions.PDF
                     dxReport.ExportToPdf(ms, printable.GeneratePDFExportOptions)

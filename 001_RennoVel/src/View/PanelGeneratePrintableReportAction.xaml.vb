@@ -46,7 +46,8 @@ Public Class PanelGeneratePrintableReportAction
     Public ReadOnly Property HasChanges As Boolean
         Get
             ' Dirty tracking compares the serialized text of the current action with the snapshot
-            ' taken in SetAction, so any field that serializes differently counts as a change.
+            ' taken in SetAction and on each save, so any field that serializes differently counts
+            ' as a change.
             Return Action.SydadexSerialize <> SerializedActionWithoutChanges
         End Get
     End Property
@@ -175,6 +176,7 @@ Public Class PanelGeneratePrintableReportAction
             ' hold the values from before editing.
             ViewModelClon.SaveModel()
             fi.WriteText(Action.SydadexSerialize)
+            SerializedActionWithoutChanges = Action.SydadexSerialize
             OpenedActionFile = fi
             Return True
         End If
@@ -188,6 +190,7 @@ Public Class PanelGeneratePrintableReportAction
             ' Same as in SaveAs: copy the edits into Action before serializing.
             ViewModelClon.SaveModel()
             OpenedActionFile.WriteText(Action.SydadexSerialize)
+            SerializedActionWithoutChanges = Action.SydadexSerialize
         Else
             Return SaveAs()
         End If
@@ -203,7 +206,10 @@ Public Class PanelGeneratePrintableReportAction
         EstablecerViewModel(Me.Action, True)
     End Sub
     Private Sub ResetAction()
+        ' The clone keeps the snapshot of the action it replaces, so unsaved edits stay changes.
+        Dim baseline = SerializedActionWithoutChanges
         SetAction(Action.SydadexClone)
+        SerializedActionWithoutChanges = baseline
         ViewModelClon.NotifySomePropertiesMightHaveChanged()
     End Sub
 
@@ -214,8 +220,8 @@ Public Class PanelGeneratePrintableReportAction
     Private Sub Execute()
         ' Pushes pending edits from the view model clone into Action before it is cloned and run.
         ViewModelClon.SaveModel()
-        ' Rebinds the panel to a fresh clone and retakes the snapshot, so HasChanges reads False
-        ' after a run.
+        ' Rebinds the panel to a fresh clone. The snapshot stays, so edits that are not saved
+        ' still ask to be saved after a run.
         ResetAction()
         PanelEjecucion.ShowDialog(Action, New EngineContext, False)
     End Sub

@@ -51,10 +51,11 @@ Partial Public Class PanelReportProperties
     ''' </summary>
     Public ReadOnly Property PaperSize As System.Windows.Size
         Get
-            Dim xxyy As New XtraReport
-            xxyy.InitializeProperties
-            xxyy.PaperKind = PaperKind
-            Return New System.Windows.Size(xxyy.PageWidth, xxyy.PageHeight)
+            Using xxyy As New XtraReport
+                xxyy.InitializeProperties
+                xxyy.PaperKind = PaperKind
+                Return New System.Windows.Size(xxyy.PageWidth, xxyy.PageHeight)
+            End Using
         End Get
     End Property
     Public ReadOnly Property ReportName As String

@@ -90,7 +90,9 @@ Partial Public Class MainWindow
   End Sub
 
   Private Sub BarButtonItem_ItemClick(sender As Object, e As ItemClickEventArgs)
-    Dim selectedItem = (DirectCast(ReportDesigner.ActiveDocument.Diagram.SelectedItems.FirstOrDefault(), XRLabelDiagramItem))
+    ' With every report closed there are no labels to format.
+    If ReportDesigner.ActiveDocument Is Nothing Then Return
+    Dim selectedItem = (TryCast(ReportDesigner.ActiveDocument.Diagram.SelectedItems.FirstOrDefault(), XRLabelDiagramItem))
     Dim panel = PanelLabelFormatSelection.Show()
     ' If the panel returns Nothing, no label is changed.
     If panel IsNot Nothing Then
