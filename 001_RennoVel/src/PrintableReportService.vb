@@ -10,10 +10,10 @@ Public Class PrintableReportService
     Implements IPrintableReportService
 
     Public Sub UpdatePageConfiguration(xtraReport As IServiceProvider, printableReport As PrintableReport) Implements IPrintableReportService.UpdatePageConfiguration
-        Dim x = xtraReport.Cast(Of XtraReport)()
-        x.Landscape = printableReport.PageConfiguration.IsLandscape
-        x.PaperKind = printableReport.PageConfiguration.GetPaperKind()
-        x.Margins = printableReport.PageConfiguration.GetMargins()
+        Dim dxReport = xtraReport.Cast(Of XtraReport)()
+        dxReport.Landscape = printableReport.PageConfiguration.IsLandscape
+        dxReport.PaperKind = printableReport.PageConfiguration.GetPaperKind()
+        dxReport.Margins = printableReport.PageConfiguration.GetMargins()
     End Sub
 
     Public Sub OnCreateDataset(report As PrintableReport, loadData As Boolean, ds As DataSet) Implements IPrintableReportService.OnCreateDataset

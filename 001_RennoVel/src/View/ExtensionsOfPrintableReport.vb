@@ -53,7 +53,6 @@ Namespace View
         Public Function CreateDataSource(report As PrintableReport, loadData As Boolean) As DevExpress.DataAccess.DataComponentBase
 
             Dim ds As New DevExpress.DataAccess.ObjectBinding.ObjectDataSource With {.Name = "DataSource"}
-            Dim objDs As DevExpress.DataAccess.ObjectBinding.ObjectDataSource = ds
 
             Dim reportDataSet As New DataSet
             ' When a service is present, it may fill the dataset before the queries are added.
@@ -95,11 +94,11 @@ Namespace View
                 Next
 
                 ' The dataset is attached to the source only when linked queries exist.
-                objDs.DataSource = reportDataSet
+                ds.DataSource = reportDataSet
 
             End If
 
-            Return objDs
+            Return ds
 
         End Function
 

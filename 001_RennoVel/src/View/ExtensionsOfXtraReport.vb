@@ -67,11 +67,11 @@ Namespace View
                 ' member is matched by Name in the saved layout, and bands not found there keep
                 ' their current one.
                 If TypeOf currentBand Is XtraReportBase Then
-                    Dim aux = CType(currentBand, XtraReportBase)
-                    setValueService.SetValue(aux, Function(b) b.DataSource, dxReport.DataSource)
-                    Dim newVal = bands.Descendants.FirstOrDefault(Function(node) node.GetAttribute("Name") = aux.Name)
+                    Dim reportBand = CType(currentBand, XtraReportBase)
+                    setValueService.SetValue(reportBand, Function(b) b.DataSource, dxReport.DataSource)
+                    Dim newVal = bands.Descendants.FirstOrDefault(Function(node) node.GetAttribute("Name") = reportBand.Name)
                     If newVal IsNot Nothing Then
-                        setValueService.SetValue(aux, Function(b) b.DataMember, newVal.GetAttribute("DataMember"))
+                        setValueService.SetValue(reportBand, Function(b) b.DataMember, newVal.GetAttribute("DataMember"))
                     End If
                 End If
             Next

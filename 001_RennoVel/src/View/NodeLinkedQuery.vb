@@ -43,9 +43,9 @@ Public Class NodeLinkedQuery
     ''' </summary>
     Protected Overrides Sub OnQueryNeedUpdate()
         If Item.Columns.All(Function(col) Not col.IsKey) Then
-            Dim col1 = Item.Columns.Dimensiones.FirstOrDefault
-            If col1 IsNot Nothing Then
-                col1.IsKey = True
+            Dim firstDimension = Item.Columns.Dimensiones.FirstOrDefault
+            If firstDimension IsNot Nothing Then
+                firstDimension.IsKey = True
             End If
         End If
         If Not _IsPerformingColumnOperation Then

@@ -54,7 +54,6 @@ Partial Public Class PanelLinkedQueriesProperties
         Me.LinkedQueries.ParameterDependent = Original.ParameterDependent
         _Predicates = New MultiPredicate(Me.LinkedQueries.Predicates.EmptyIfNull) With {.Catalog = cat}
         Me.StartSize = New System.Windows.Size(840, 640)
-        Me.AcceptIconVisible = False
         Me.AcceptIconVisible = True
         Me.DataContext = New Clon(Me)
     End Sub
@@ -83,21 +82,21 @@ Partial Public Class PanelLinkedQueriesProperties
         If TreeLinkedQueries?.NodoPadre Is Nothing Then Return
         ' With no queries yet, one is created so the dropped item has a target.
         If LinkedQueries.Items.EmptyIfNull.Count = 0 Then CType(TreeLinkedQueries.NodoPadre, NodeLinkedQueries).NewQuery()
-        Dim agr = SelectedLinkedQueryNode
-        If agr Is Nothing Then Return
-        agr.DropBusinessItem(o)
+        Dim queryNode = SelectedLinkedQueryNode
+        If queryNode Is Nothing Then Return
+        queryNode.DropBusinessItem(o)
     End Sub
     Public Overrides Function GuardarCambios() As Boolean
         ' A query that contains sub-queries must have at least one key column.
-        Dim kery = From lq In LinkedQueries.AllDescendants Where Not lq.Items.IsNullOrEmpty AndAlso Not lq.Columns.Any(Function(col) col.IsKey) Select lq.Name
+        Dim queriesWithoutKey = From lq In LinkedQueries.AllDescendants Where Not lq.Items.IsNullOrEmpty AndAlso Not lq.Columns.Any(Function(col) col.IsKey) Select lq.Name
         ' Names must be unique across the whole tree, not only among siblings.
-        Dim dupli = LinkedQueries.AllDescendants.Select(Function(lq) lq.Name).Duplicates
-        If kery.IsNotEmpty Then
-            UserInteraction.Box(String.Format(Sydadex.Common.Language.Literals.TheFollowingQueriesNeedAKeySinceContainSubQueries, String.Join(vbCrLf, kery)))
+        Dim duplicateNames = LinkedQueries.AllDescendants.Select(Function(lq) lq.Name).Duplicates
+        If queriesWithoutKey.IsNotEmpty Then
+            UserInteraction.Box(String.Format(Sydadex.Common.Language.Literals.TheFollowingQueriesNeedAKeySinceContainSubQueries, String.Join(vbCrLf, queriesWithoutKey)))
             Return False
         End If
-        If dupli.IsNotEmpty Then
-            UserInteraction.Box(String.Format(Sydadex.Common.Language.Literals.CannotBeQueriesWithSameName, String.Join(vbCrLf, dupli)))
+        If duplicateNames.IsNotEmpty Then
+            UserInteraction.Box(String.Format(Sydadex.Common.Language.Literals.CannotBeQueriesWithSameName, String.Join(vbCrLf, duplicateNames)))
             Return False
         End If
         LinkedQueries.Predicates = Predicates.Predicates

@@ -51,10 +51,10 @@ Partial Public Class PanelReportProperties
     ''' </summary>
     Public ReadOnly Property PaperSize As System.Windows.Size
         Get
-            Using xxyy As New XtraReport
-                xxyy.InitializeProperties
-                xxyy.PaperKind = PaperKind
-                Return New System.Windows.Size(xxyy.PageWidth, xxyy.PageHeight)
+            Using report As New XtraReport
+                report.InitializeProperties
+                report.PaperKind = PaperKind
+                Return New System.Windows.Size(report.PageWidth, report.PageHeight)
             End Using
         End Get
     End Property
@@ -91,10 +91,10 @@ Partial Public Class PanelReportProperties
     Private Sub CatalogWizard()
         ' The wizard starts from the current location and catalog. If it is cancelled, both stay
         ' as they were.
-        Dim ppp As New PanelSeleccionCatalogo(CatalogLocation, Catalog?.Guid)
-        If Not VentanaBase.MostrarVentana(ppp) Then Return
-        CatalogLocation = ppp.SelectedCatalogLocation
-        Catalog = ppp.Catalog
+        Dim panel As New PanelSeleccionCatalogo(CatalogLocation, Catalog?.Guid)
+        If Not VentanaBase.MostrarVentana(panel) Then Return
+        CatalogLocation = panel.SelectedCatalogLocation
+        Catalog = panel.Catalog
     End Sub
     Public Overrides Function GuardarCambios() As Boolean
         If CatalogLocation.IsNullOrEmpty Then

@@ -175,7 +175,7 @@ Public Class PrintableReportViewModel
                                        If DxReport.ComponentStorage.Count = 1 Then changes.RemoveItem(DxReport.ComponentStorage.Single)
                                        changes.AddItem(ds)
                                        changes.SetProperty(Of XtraReport)(DxReport, Function(rep) rep.DataSource, ds)
-                                       Dim setValueService = New PrintableReportSetVaulesChangesNotifierService(changes)
+                                       Dim setValueService = New PrintableReportSetValuesChangesNotifierService(changes)
                                        DxReport.SetDataMembersFromLayout(PrintableReport, setValueService)
                                    End If
                                End Sub)
@@ -260,7 +260,7 @@ End Namespace
 ''' Routes data member assignments through the designer change service so they happen inside
 ''' MakeChanges.
 ''' </summary>
-Public Class PrintableReportSetVaulesChangesNotifierService
+Public Class PrintableReportSetValuesChangesNotifierService
     Implements IPrintableReportSetValueService
     Private ReadOnly _ChangeService As DevExpress.Xpf.Reports.UserDesigner.IXRChangeService
 

@@ -41,7 +41,7 @@ Public Class MainWindowViewModel
     Get
       ' Returns the enum member whose BackstageIndex equals the current index. If no member
       ' matches, FirstOrDefault yields 0, which is New.
-      Return GetType(FileMenuOptions).GetEnumValues().Cast(Of Object)().Select(Function(menu As Object) CType(menu, FileMenuOptions)).Where(Function(menu As FileMenuOptions) BackstageIndexAttribute.GetIndex(menu) = SelectedFileMenuIndex).FirstOrDefault
+      Return GetType(FileMenuOptions).GetEnumValues().Cast(Of FileMenuOptions)().Where(Function(menu As FileMenuOptions) BackstageIndexAttribute.GetIndex(menu) = SelectedFileMenuIndex).FirstOrDefault
     End Get
     Set(value As FileMenuOptions)
       SelectedFileMenuIndex = BackstageIndexAttribute.GetIndex(value)

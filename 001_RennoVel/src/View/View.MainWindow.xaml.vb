@@ -92,15 +92,14 @@ Partial Public Class MainWindow
   Private Sub BarButtonItem_ItemClick(sender As Object, e As ItemClickEventArgs)
     ' With every report closed there are no labels to format.
     If ReportDesigner.ActiveDocument Is Nothing Then Return
-    Dim selectedItem = (TryCast(ReportDesigner.ActiveDocument.Diagram.SelectedItems.FirstOrDefault(), XRLabelDiagramItem))
-    Dim panel = PanelLabelFormatSelection.Show()
+    Dim selectedFormat = PanelLabelFormatSelection.Show()
     ' If the panel returns Nothing, no label is changed.
-    If panel IsNot Nothing Then
+    If selectedFormat IsNot Nothing Then
       For Each item As DiagramItem In ReportDesigner.ActiveDocument.Diagram.SelectedItems
         ' The chosen format is applied to every selected label. Other selected diagram items are
         ' skipped.
         If TypeOf item Is XRLabelDiagramItem Then
-          DirectCast(item, XRLabelDiagramItem).XRObject.TextFormatString = panel.DisplayFormat().DisplayFormatToFormatPattern()
+          DirectCast(item, XRLabelDiagramItem).XRObject.TextFormatString = selectedFormat.DisplayFormat().DisplayFormatToFormatPattern()
         End If
       Next
     End If
